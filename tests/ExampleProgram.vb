@@ -1,0 +1,34 @@
+Imports System.Diagnostics
+Imports System.IO
+
+' Runs the example program as a child process, where it is the entry assembly that Internal and
+' External need, and gives back the first line it prints.
+<Xunit.CollectionDefinition("Example")>
+Public Class ExampleProgram
+
+    Public Shared ReadOnly TestFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public Shared ReadOnly RepositoryFolder As String = Path.GetFullPath(Path.Combine(TestFolder, "../../../.."))
+
+    Public Shared Function Run(ByVal exe As String, ByVal arguments As String, Optional ByVal registry As String = Nothing) As String
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & arguments)
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        If registry IsNot Nothing Then info.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
+        Using p As Process = Process.Start(info)
+            Dim line As String = p.StandardOutput.ReadLine()
+            If Not p.WaitForExit(60000) Then p.Kill()
+            Return line
+        End Using
+    End Function
+
+    ' Polls a condition for at most a minute.
+    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim waited As Stopwatch = Stopwatch.StartNew()
+        Do Until condition()
+            If waited.Elapsed.TotalSeconds > 60 Then Return False
+            Threading.Thread.Sleep(200)
+        Loop
+        Return True
+    End Function
+
+End Class
