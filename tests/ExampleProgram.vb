@@ -9,10 +9,13 @@ Public Class ExampleProgram
     Public Shared ReadOnly TestFolder As String = AppDomain.CurrentDomain.BaseDirectory
     Public Shared ReadOnly RepositoryFolder As String = Path.GetFullPath(Path.Combine(TestFolder, "../../../.."))
 
-    Public Shared Function Run(ByVal exe As String, ByVal arguments As String, Optional ByVal registry As String = Nothing) As String
+    ' page: where the address that the program opens is fetched to (through xdg-open's BROWSER);
+    ' registry: the folder of Mono's registry for the program.
+    Public Shared Function Run(ByVal exe As String, ByVal arguments As String, Optional ByVal page As String = Nothing, Optional ByVal registry As String = Nothing) As String
         Dim info As New ProcessStartInfo("mono", """" & exe & """ " & arguments)
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
+        If page IsNot Nothing Then info.EnvironmentVariables("BROWSER") = "curl -s -o " & page
         If registry IsNot Nothing Then info.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
         Using p As Process = Process.Start(info)
             Dim line As String = p.StandardOutput.ReadLine()

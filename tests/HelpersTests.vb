@@ -28,4 +28,11 @@ Public Class HelpersTests
         End Try
     End Sub
 
+    ' MONO_REGISTRY_PATH points at stubs/registry (stubs/start.sh).
+    <Fact>
+    Public Sub GetRegKeyValueReadsLocalMachine()
+        Assert.Equal("2.81.1117.0", Helpers.GetRegKeyValue("SOFTWARE\Microsoft\DataAccess", "FullInstallVer"))
+        Assert.Equal("", Helpers.GetRegKeyValue("SOFTWARE\Microsoft\NoSuchKey", "FullInstallVer"))
+    End Sub
+
 End Class
