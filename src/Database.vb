@@ -136,6 +136,7 @@ Public NotInheritable Class Database
                 daFillTable = Nothing
                 paramSp = Nothing
                 cmd = Nothing
+                If Not IsNothing(cnnSp) Then cnnSp.Close()
                 cnnSp = Nothing
             End Try
 

@@ -10,7 +10,7 @@ Public NotInheritable Class External
         End If
 
         Dim params As AutoUpdaterParams = CreateAutoUpdaterParams(ApplicationID, SilentCheck, SilentUpdate)
-        If IsNothing(params) Then Return False
+        If IsNothing(params.MyAppName) Then Return False
 
         Try
             If Not UpdateExists(params) Then Return False
@@ -137,7 +137,7 @@ Public NotInheritable Class External
                                                      spName, New Database.SqlServer.ParameterInfoStructure() _
                                                     {Database.SqlServer.CreateParam("@ApplicationID", DbType.Int32, 4, ApplicationID, ParameterDirection.Input, TypeCode.Int32), _
                                                      Database.SqlServer.CreateParam("@Version", DbType.String, 50, Application.ProductVersion, ParameterDirection.Input, TypeCode.String)})
-            If Not IsNothing(data) Then ret = Convert.ToString(data)
+            If Not IsNothing(data) AndAlso Not IsDBNull(data) Then ret = Convert.ToString(data)
         Catch ex As Exception
         End Try
 
@@ -155,7 +155,7 @@ Public NotInheritable Class External
             data = Database.SqlServer.GetDataValueSP(GetConnectionString(), _
                                                      spName, New Database.SqlServer.ParameterInfoStructure() _
                                                     {Database.SqlServer.CreateParam("@ApplicationID", DbType.Int32, 4, ApplicationID, ParameterDirection.Input, TypeCode.Int32)})
-            If Not IsNothing(data) Then ret = Convert.ToString(data)
+            If Not IsNothing(data) AndAlso Not IsDBNull(data) Then ret = Convert.ToString(data)
         Catch ex As Exception
         End Try
 
@@ -163,7 +163,8 @@ Public NotInheritable Class External
     End Function
 
     Private Shared Function GetConnectionString() As String
-        Return "Data Source=db.example;Initial Catalog=db3275;Persist Security Info=True;User ID=<user>;Password=<password>"
+        ' The login is the host program's setting (its .config file), not part of this library.
+        Return Configuration.ConfigurationManager.ConnectionStrings("SoldalinDeploymentAutoUpdater").ConnectionString
     End Function
 
     Private Shared Function MdacVersionIsAcceptable() As Boolean

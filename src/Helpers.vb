@@ -152,19 +152,21 @@ Public NotInheritable Class Helpers
 
             If System.IO.File.Exists(path) Then
 
-                Dim objReader As New System.IO.StreamReader(path)
+                Using objReader As New System.IO.StreamReader(path)
 
-                ' All line breaks and tabs are removed before splitting, so lines run together and
-                ' a newline cannot serve as the delimiter. With the default empty delimiter, Split
-                ' returns the whole text as one element.
-                Dim fileData As String = CleanupString(objReader.ReadToEnd)
-                objReader.Close()
+                    ' All line breaks and tabs are removed before splitting, so lines run together and
+                    ' a newline cannot serve as the delimiter. With the default empty delimiter, Split
+                    ' returns the whole text as one element.
+                    Dim fileData As String = CleanupString(objReader.ReadToEnd)
+                    objReader.Close()
 
-                ' A file that is empty or holds only whitespace returns Nothing, not an empty
-                ' array.
-                If fileData <> "" Then
-                    fileDataSplit = Split(fileData, delimiter)
-                End If
+                    ' A file that is empty or holds only whitespace returns Nothing, not an empty
+                    ' array.
+                    If fileData <> "" Then
+                        fileDataSplit = Split(fileData, delimiter)
+                    End If
+
+                End Using
 
             End If
 
@@ -201,7 +203,7 @@ Public NotInheritable Class Helpers
         Dim nullLocation As Integer = str.LastIndexOf("?")
 
         ' Removing the trailing 'null' character from the string
-        If strLength = nullLocation Then
+        If strLength >= 0 AndAlso strLength = nullLocation Then
             str = str.Remove(strLength, 1)
         End If
 
@@ -216,7 +218,7 @@ Public NotInheritable Class Helpers
     Public Shared Function KillProcess(ByVal ProcName As String) As Boolean
 
         If Not EnablePerformanceCounter() Then
-            Return True
+            Return False
         End If
 
         Dim i As Integer = 0

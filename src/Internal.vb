@@ -27,7 +27,7 @@ Public NotInheritable Class Internal
         '********************************************************************************
 
         Dim params As AutoUpdaterParams = CreateAutoUpdaterParams(AutoUpdaterDirectory, ApplicationDirectory, CommandLine, ApplicationIsLaunching, SilentCheck, SilentUpdate)
-        If IsNothing(params) Then Return False
+        If IsNothing(params.MyAppName) Then Return False
 
         '********************************************************************************
         'If the calling application is the AutoUpdater then carry out final cleanup only
@@ -64,7 +64,7 @@ Public NotInheritable Class Internal
                                           Optional ByVal SilentCheck As Boolean = False) As Boolean
 
         Dim params As AutoUpdaterParams = CreateAutoUpdaterParams(AutoUpdaterDirectory, ApplicationDirectory, "", False, SilentCheck, True)
-        If IsNothing(params) Then Return False
+        If IsNothing(params.MyAppName) Then Return False
 
         Return UpdateExists(params)
     End Function
@@ -73,7 +73,7 @@ Public NotInheritable Class Internal
                                       Optional ByVal SilentUpdate As Boolean = False) As Boolean
 
         Dim params As AutoUpdaterParams = CreateAutoUpdaterParams("", "", CommandLine, True, True, SilentUpdate)
-        If IsNothing(params) Then Return False
+        If IsNothing(params.MyAppName) Then Return False
 
         Return DoCleanupAfterUpdate(params)
     End Function
@@ -118,7 +118,7 @@ Public NotInheritable Class Internal
             '###########################################################################################################
             'Initialize SHARED variables
             '###########################################################################################################
-            params.MyCommandLine = CommandLine
+            params.MyCommandLine = Command()
             params.MyAppName = System.Reflection.Assembly.GetEntryAssembly.GetName.Name
             params.MyAppTitle = params.MyAppName & " [Soldalin Electronics Ltd.]"
             params.MyAppDirectoryClient = Application.StartupPath & "\"
