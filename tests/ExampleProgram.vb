@@ -24,6 +24,16 @@ Public Class ExampleProgram
         End Using
     End Function
 
+    ' Copies the example and the library, without Example.exe.config, into a new folder and gives
+    ' the copied program's path.
+    Public Shared Function CopyProgram(ByVal folder As String) As String
+        Directory.CreateDirectory(folder)
+        For Each file As String In {"Example.exe", "SoldalinDeploymentAutoUpdater.dll"}
+            IO.File.Copy(Path.Combine(TestFolder, file), Path.Combine(folder, file))
+        Next
+        Return Path.Combine(folder, "Example.exe")
+    End Function
+
     ' Polls a condition for at most a minute.
     Public Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
         Dim waited As Stopwatch = Stopwatch.StartNew()

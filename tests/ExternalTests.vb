@@ -27,11 +27,8 @@ Public Class ExternalTests
         Assert.False(File.Exists(page))
 
         ' The database login is the program's setting (Example.exe.config): without it, no check.
-        Dim bare As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "bare-" & Guid.NewGuid().ToString("N"))).FullName
-        For Each file As String In {"Example.exe", "SoldalinDeploymentAutoUpdater.dll"}
-            IO.File.Copy(Path.Combine(ExampleProgram.TestFolder, file), Path.Combine(bare, file))
-        Next
-        Assert.Equal("False", ExampleProgram.Run(Path.Combine(bare, "Example.exe"), "web-check 1 silent"))
+        Dim bare As String = ExampleProgram.CopyProgram(Path.Combine(Path.GetTempPath(), "bare-" & Guid.NewGuid().ToString("N")))
+        Assert.Equal("False", ExampleProgram.Run(bare, "web-check 1 silent"))
     End Sub
 
     <Fact>

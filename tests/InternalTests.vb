@@ -24,10 +24,7 @@ Public Class InternalTests
 
     Public Sub New(ByVal template As ShareTemplate)
         Copy(template.Folder, share)
-        Directory.CreateDirectory(client)
-        For Each file As String In {"Example.exe", "SoldalinDeploymentAutoUpdater.dll"}
-            IO.File.Copy(Path.Combine(ExampleProgram.TestFolder, file), Path.Combine(client, file))
-        Next
+        ExampleProgram.CopyProgram(client)
     End Sub
 
     Private Shared Sub Copy(ByVal source As String, ByVal target As String)
