@@ -30,7 +30,7 @@ Public NotInheritable Class Helpers
         ' failure.
         NavigateToUrl = False
 
-        Dim doc As Object = Nothing
+        Dim wshShell As Object = Nothing
 
         Try
 
@@ -41,10 +41,10 @@ Public NotInheritable Class Helpers
                 '  (Early Binding)
                 If IsNothing(Url) Then Exit Function
 
-                doc = CreateObject("WScript.Shell")
+                wshShell = CreateObject("WScript.Shell")
                 ' Window style 1 shows the window normally. False returns at once instead of
                 ' waiting for the launched program to exit.
-                doc.Run(Url, 1, False)
+                wshShell.Run(Url, 1, False)
                 NavigateToUrl = True
 
             Else
@@ -56,7 +56,7 @@ Public NotInheritable Class Helpers
         Catch ex As Exception
             '  do nothing -- silent
         Finally
-            doc = Nothing
+            wshShell = Nothing
         End Try
 
     End Function    '  NavigateToUrl()
