@@ -149,9 +149,6 @@ Public NotInheritable Class Database
         Public Shared Function CreateParam(ByVal parameterName As String, ByVal parameterDbType As DbType, ByVal parameterSize As Integer, ByVal parameterValue As Object, ByVal parameterDirection As ParameterDirection, Optional ByVal parameterVbType As TypeCode = Nothing) As ParameterInfoStructure
 
             Try
-                Dim spec As New ParameterInfoStructure
-                CreateParam = spec
-
                 ' Set specs
                 CreateParam.ParameterName = parameterName
                 CreateParam.ParameterSize = parameterSize
@@ -160,10 +157,7 @@ Public NotInheritable Class Database
                 CreateParam.ParameterValue = parameterValue
 
             Catch ex As Exception
-                Dim spec As New ParameterInfoStructure
-                CreateParam = spec
-            Finally
-                Dim spec As New ParameterInfoStructure
+                CreateParam = New ParameterInfoStructure
             End Try
 
         End Function    '  CreateParam()

@@ -47,10 +47,6 @@ Public NotInheritable Class External
 
         'Initialize SHARED variables
         Try
-            Dim NewParams As New AutoUpdaterParams
-
-            params = NewParams
-
             params.MyAppID = ApplicationID
             params.MyAppName = System.Reflection.Assembly.GetEntryAssembly.GetName.Name
             params.MyAppTitle = params.MyAppName & " [Soldalin Electronics Ltd.]"
@@ -105,7 +101,6 @@ Public NotInheritable Class External
             Dim msg As String = ""
             Dim msgTitle As String = Helpers.GetMessageBoxTitle
 
-            msg = ""
             msg &= "A newer version of this application exists." & vbCr & vbCr
             msg &= "Click OK to go to the Soldalin Electronics software downloads page." & vbCr
             msg &= "Click Cancel to quit."

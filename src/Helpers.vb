@@ -221,7 +221,6 @@ Public NotInheritable Class Helpers
             Return False
         End If
 
-        Dim i As Integer = 0
         Dim processes() As Process = Nothing
 
         Try

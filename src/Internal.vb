@@ -106,9 +106,6 @@ Public NotInheritable Class Internal
         Dim params As New AutoUpdaterParams()
 
         Try
-            Dim NewParams As New AutoUpdaterParams
-
-            params = NewParams
             '###########################################################################################################
             'Format the command line and directory names for consistency
             CommandLine = Replace(Command(), AutoUpdaterData.Key, "", , , vbBinaryCompare)
