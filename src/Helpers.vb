@@ -315,14 +315,14 @@ Public NotInheritable Class Helpers
         ' keeping it as HKEY_LOCAL_MACHINE
         Dim RegKey As Microsoft.Win32.RegistryKey
 
-        Dim VersionNumText As String = ""   'this variable hold the version number from the registry
+        Dim RegKeyValueText As String = ""   'this variable holds the value from the registry as text
         Dim RegKeyValue As Object   'this holds the value from the registry
         RegKey = Nothing   'initializes RegKey as type Nothing
         Try
             RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(KeyName, False)
             If Not IsNothing(RegKey) Then
                 RegKeyValue = RegKey.GetValue(KeyAttribute)
-                VersionNumText = Convert.ToString(RegKeyValue)
+                RegKeyValueText = Convert.ToString(RegKeyValue)
 
             End If
         Catch ex As Exception
@@ -332,7 +332,7 @@ Public NotInheritable Class Helpers
                 RegKey.Close()
             End If
         End Try
-        Return VersionNumText    'return cleaned up variable
+        Return RegKeyValueText    'return cleaned up variable
 
     End Function    '  GetRegKeyValue()
 
