@@ -1,5 +1,5 @@
 ' Stand-ins for the vendor's servers, so that External can be tried and tested on this machine:
-' - its SQL Server (External.GetConnectionString: db.example, port 1433): enough of TDS for Mono's
+' - its SQL Server (example/App.config: db.example, port 1433): enough of TDS for Mono's
 '   System.Data.SqlClient to run DeSoft_spGetApplicationLatestVersion(@ApplicationID) and
 '   DeSoft_spGetApplicationDownloadsPageUrl(@ApplicationID, @Version) against the applications in
 '   the data file named by the first argument (a line each: id,latest version,downloads page URL);
