@@ -21,10 +21,11 @@ Public Class InternalTests
     Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), "internal-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly share As String = Path.Combine(work, "share") & "/"
     Private ReadOnly client As String = Path.Combine(work, "client")
+    Private ReadOnly program As String
 
     Public Sub New(ByVal template As ShareTemplate)
         Copy(template.Folder, share)
-        ExampleProgram.CopyProgram(client)
+        program = ExampleProgram.CopyProgram(client)
     End Sub
 
     Private Shared Sub Copy(ByVal source As String, ByVal target As String)
@@ -38,11 +39,11 @@ Public Class InternalTests
     End Sub
 
     Private Function ClientVersion() As String
-        Return FileVersionInfo.GetVersionInfo(Path.Combine(client, "Example.exe")).ProductVersion
+        Return FileVersionInfo.GetVersionInfo(program).ProductVersion
     End Function
 
     Private Function Run(ByVal arguments As String) As String
-        Return ExampleProgram.Run(Path.Combine(client, "Example.exe"), arguments)
+        Return ExampleProgram.Run(program, arguments)
     End Function
 
     <Fact>
@@ -54,7 +55,7 @@ Public Class InternalTests
     <Fact>
     Public Sub CheckComparesWithTheShare()
         Assert.Equal("True", Run("check " & share & " silent"))
-        IO.File.Copy(Path.Combine(client, "Example.exe"), Path.Combine(share, "Example", "Example.exe"), True)
+        IO.File.Copy(program, Path.Combine(share, "Example", "Example.exe"), True)
         Assert.Equal("False", Run("check " & share & " silent"))
     End Sub
 
@@ -82,9 +83,9 @@ Public Class InternalTests
     <Fact>
     Public Sub KillProcessStopsEveryProcessOfThatName()
         Dim name As String = "kill" & Guid.NewGuid().ToString("N").Substring(0, 10)
-        Dim program As String = Path.Combine(work, name)
-        IO.File.Copy("/bin/sleep", program)
-        Dim sleeper As Process = Process.Start(program, "60")
+        Dim sleep As String = Path.Combine(work, name)
+        IO.File.Copy("/bin/sleep", sleep)
+        Dim sleeper As Process = Process.Start(sleep, "60")
         Assert.True(Helpers.KillProcess(name))
         Assert.True(sleeper.WaitForExit(10000))
     End Sub
